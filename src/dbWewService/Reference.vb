@@ -11,6 +11,59 @@ Imports System.Xml.Serialization
 
 Namespace dbWewService
     
+    ''' <summary>
+    ''' The XMLFlow web service's proxy: a SOAP 1.1 client whose Url comes from the setting
+    ''' FlowEngine_dbWewService_Service1. It holds the calls that FlowEngine makes.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.5420"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Web.Services.WebServiceBindingAttribute(Name:="Service1Soap", [Namespace]:="http://tempuri.org/")>  _
+    Partial Public Class Service1
+        Inherits System.Web.Services.Protocols.SoapHttpClientProtocol
+        
+        Public Sub New()
+            MyBase.New
+            Me.Url = Global.FlowEngine.My.MySettings.Default.FlowEngine_dbWewService_Service1
+        End Sub
+        
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://tempuri.org/CheckWorkgroupDB", RequestNamespace:="http://tempuri.org/", ResponseNamespace:="http://tempuri.org/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        Public Function CheckWorkgroupDB(ByVal Groupname As String) As String
+            Dim results() As Object = Me.Invoke("CheckWorkgroupDB", New Object() {Groupname})
+            Return CType(results(0),String)
+        End Function
+        
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://tempuri.org/SelectQuery", RequestNamespace:="http://tempuri.org/", ResponseNamespace:="http://tempuri.org/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        Public Function SelectQuery(ByVal Groupname As String, ByVal UserName As String, ByVal Password As String, ByVal SQL As String) As System.Data.DataSet
+            Dim results() As Object = Me.Invoke("SelectQuery", New Object() {Groupname, UserName, Password, SQL})
+            Return CType(results(0),System.Data.DataSet)
+        End Function
+        
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://tempuri.org/UpdateData", RequestNamespace:="http://tempuri.org/", ResponseNamespace:="http://tempuri.org/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        Public Function UpdateData(ByVal Groupname As String, ByVal UserName As String, ByVal Password As String, ByVal SQL As String, ByVal DS As System.Data.DataSet) As Integer
+            Dim results() As Object = Me.Invoke("UpdateData", New Object() {Groupname, UserName, Password, SQL, DS})
+            Return CType(results(0),Integer)
+        End Function
+        
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://tempuri.org/ExecuteQuery", RequestNamespace:="http://tempuri.org/", ResponseNamespace:="http://tempuri.org/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        Public Function ExecuteQuery(ByVal Groupname As String, ByVal UserName As String, ByVal Password As String, ByVal SQL As String) As String
+            Dim results() As Object = Me.Invoke("ExecuteQuery", New Object() {Groupname, UserName, Password, SQL})
+            Return CType(results(0),String)
+        End Function
+        
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://tempuri.org/SaveDataset", RequestNamespace:="http://tempuri.org/", ResponseNamespace:="http://tempuri.org/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        Public Function SaveDataset(ByVal FileName As String, ByVal DS As System.Data.DataSet) As String
+            Dim results() As Object = Me.Invoke("SaveDataset", New Object() {FileName, DS})
+            Return CType(results(0),String)
+        End Function
+        
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://tempuri.org/CreateArchive", RequestNamespace:="http://tempuri.org/", ResponseNamespace:="http://tempuri.org/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        Public Function CreateArchive(ByVal Groupname As String) As String
+            Dim results() As Object = Me.Invoke("CreateArchive", New Object() {Groupname})
+            Return CType(results(0),String)
+        End Function
+    End Class
+    
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "2.0.50727.5420"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
