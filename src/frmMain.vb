@@ -178,6 +178,7 @@ Public Class frmMain
                     LblMsg.Text = strMsg
                     MustRun = False
                     CmdStartStop.Text = "Start Engine"
+                    Exit Try
                 End If
             End If
 
