@@ -43,6 +43,9 @@ Public Class frmMain
             ' This turns off the "Expect: 100-continue" header, so each web service POST sends its
             ' body straight away.
             Net.ServicePointManager.Expect100Continue = False
+            ' GeoCode goes out through the system's default proxy, with the default credentials.
+            LocalProxy = WebProxy.GetDefaultProxy()
+            LocalProxy.Credentials = CredentialCache.DefaultCredentials
             gDataDestNo = 0
             gDataDestIsFile = False
             gDataDestPath = ""
@@ -188,6 +191,7 @@ Public Class frmMain
                 RecsImported = True
                 DSImportDefs.AcceptChanges()
             End If
+            SaveImports()
             If DoProjectImport() Then RecsImported = True
             Application.DoEvents()
             If ReceivedDone() Then RecsImported = True

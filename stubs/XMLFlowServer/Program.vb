@@ -1,8 +1,9 @@
 ' Stand-in for the XMLFlow web service, the outside server that holds FlowEngine's workgroup data.
 ' It answers the SOAP 1.1 calls of FlowEngine's proxy (dbWewService.Service1) on 127.0.0.1, with one
 ' SQLite database per workgroup (Workgroups.vb). Sign-in is not rebuilt: user name and password
-' are not checked.
-' Start: mono XMLFlowServer.exe --port N --data DIR --schema Workgroup.sql --group NAME [--group NAME]
+' are not checked. On the same port it stands in for the geocoding service (Geocoder.vb).
+' Start: mono XMLFlowServer.exe --port N --data DIR --schema Workgroup.sql --gazetteer Gazetteer.txt
+'        --group NAME [--group NAME]
 Module Program
     Const SoapNs As String = "http://schemas.xmlsoap.org/soap/envelope/"
     Const ServiceNs As String = "http://tempuri.org/"
@@ -16,6 +17,7 @@ Module Program
                 Case "--data" : Workgroups.DataPath = Args(i + 1)
                 Case "--schema" : Workgroups.SchemaFile = Args(i + 1)
                 Case "--group" : Groups.Add(Args(i + 1))
+                Case "--gazetteer" : Geocoder.GazetteerFile = Args(i + 1)
             End Select
         Next
         Directory.CreateDirectory(Workgroups.DataPath)
@@ -37,6 +39,13 @@ Module Program
     End Sub
 
     Private Sub Answer(ByVal Context As Net.HttpListenerContext)
+        If Context.Request.HttpMethod = "GET" Then
+            Dim Json() As Byte = Text.Encoding.UTF8.GetBytes(Geocoder.Answer(Context.Request.QueryString("address")))
+            Context.Response.ContentType = "application/json; charset=utf-8"
+            Context.Response.OutputStream.Write(Json, 0, Json.Length)
+            Context.Response.Close()
+            Exit Sub
+        End If
         Dim Request As New XmlDocument
         Request.Load(Context.Request.InputStream)
         Dim Body As XmlElement = Nothing

@@ -20,6 +20,16 @@ Module TestSupport
         Return Service.ExecuteQuery(Group, "", "", Statement)
     End Function
 
+    ''' <summary>Runs statements on the customer's database (MariaDB, database flowtest).</summary>
+    Public Sub Customer(ByVal ParamArray Statements() As String)
+        Using Con As New Odbc.OdbcConnection("DRIVER={MySQL ODBC 3.51 Driver};SERVER=localhost;DATABASE=flowtest;UID=flow;PWD=flow")
+            Con.Open()
+            For Each Statement As String In Statements
+                Call New Odbc.OdbcCommand(Statement, Con).ExecuteNonQuery()
+            Next
+        End Using
+    End Sub
+
     Public Function Query(ByVal Statement As String) As DataTable
         If Service Is Nothing Then Service = New dbWewService.Service1
         Return Service.SelectQuery(Group, "", "", Statement).Tables(0)
@@ -38,6 +48,7 @@ Module TestSupport
     Public Function StartForm(Optional ByVal WorkGroup As String = Group) As frmMain
         My.Settings.WorkGroup = WorkGroup
         My.Settings.ReportsPath = ReportsPath
+        My.Settings.GeoCodeURL = "http://127.0.0.1:18731/geocode/json"
         frmMain.Show()
         Return frmMain
     End Function
