@@ -260,9 +260,10 @@ Public Class frmMain
         DSprojs = gXMLdbservice.SelectQuery(gGroupname, gUserName, gPassword, strList)
         If DSprojs.Tables(0).Rows.Count > 0 Then
             For i = 0 To DSprojs.Tables(0).Rows.Count - 1
-                strJobList = "Select JobNo FROM Jobs WHERE ((ProjectNumber=2) AND ((CompleteDate Is Null) Or (CompleteDate=0)));"
+                strJobList = "Select JobNo FROM Jobs WHERE ((ProjectNumber=" & DSprojs.Tables(0).Rows(i)("ProjectNumber").ToString & _
+                    ") AND ((CompleteDate Is Null) Or (CompleteDate=0)));"
                 DStempProjs = New DataSet
-                DStempProjs = gXMLdbservice.SelectQuery(gGroupname, gUserName, gPassword, strList)
+                DStempProjs = gXMLdbservice.SelectQuery(gGroupname, gUserName, gPassword, strJobList)
                 If DStempProjs.Tables(0).Rows.Count = 0 Then
                     DSprojs.Tables(0).Rows(i)("Iscomplete") = 1
                 End If
@@ -307,7 +308,7 @@ Public Class frmMain
             End If
 
         End If
-
+        gLastArcCheck = Now
     End Function
 
     Private Function DoAllocate() As Boolean
@@ -813,7 +814,8 @@ Public Class frmMain
             DVcount = DSconActs.Tables(0).Rows.Count
             ' An activity that has no jobs yet stays running.
             If DVcount > 0 Then
-                DVconActs = New DataView(DSconActs.Tables(0), "CompleteDate > 2", "", DataViewRowState.CurrentRows)
+                ' Completed after day number 2, 1 January 1900.
+                DVconActs = New DataView(DSconActs.Tables(0), "CompleteDate > #1/1/1900#", "", DataViewRowState.CurrentRows)
                 If DVconActs.Count = DVcount Then
                     'all jobs are complete. Complete activity
                     DVnewProjectActs(i)("Status") = 2

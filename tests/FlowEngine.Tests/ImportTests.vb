@@ -4,7 +4,7 @@ Imports System.IO
 Module ImportTests
 
     ''' <summary>A customer's table of measurements, with one duplicate, and its import definition.</summary>
-    Private Sub MeasurementsToImport(ByVal Frequency As Integer, ByVal DestinationType As Integer)
+    Public Sub MeasurementsToImport(ByVal Frequency As Integer, ByVal DestinationType As Integer)
         NewWorkgroup()
         Customer("DROP TABLE IF EXISTS meters", "CREATE TABLE meters (premise VARCHAR(10), street VARCHAR(40), suburb VARCHAR(40), reading INT)", _
             "INSERT INTO meters VALUES ('P1', 'Main Street', 'Gardens', 120), ('P1', 'Main Street', 'Gardens', 120), " & _
