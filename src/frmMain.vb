@@ -194,6 +194,7 @@ Public Class frmMain
             SaveImports()
             If DoProjectImport() Then RecsImported = True
             Application.DoEvents()
+            AutoComplete()
             If ReceivedDone() Then RecsImported = True
             Application.DoEvents()
             ' After new work arrives, allocation runs at once. Otherwise it waits until more than

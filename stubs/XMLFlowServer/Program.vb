@@ -1,9 +1,10 @@
 ' Stand-in for the XMLFlow web service, the outside server that holds FlowEngine's workgroup data.
 ' It answers the SOAP 1.1 calls of FlowEngine's proxy (dbWewService.Service1) on 127.0.0.1, with one
 ' SQLite database per workgroup (Workgroups.vb). Sign-in is not rebuilt: user name and password
-' are not checked. On the same port it stands in for the geocoding service (Geocoder.vb).
+' are not checked. On the same port it stands in for the geocoding service (Geocoder.vb), and on
+' a port of its own for the SMS gateway (SmsGateway.vb).
 ' Start: mono XMLFlowServer.exe --port N --data DIR --schema Workgroup.sql --gazetteer Gazetteer.txt
-'        --group NAME [--group NAME]
+'        --sms-port N --sms-file FILE --group NAME [--group NAME]
 Module Program
     Const SoapNs As String = "http://schemas.xmlsoap.org/soap/envelope/"
     Const ServiceNs As String = "http://tempuri.org/"
@@ -18,6 +19,8 @@ Module Program
                 Case "--schema" : Workgroups.SchemaFile = Args(i + 1)
                 Case "--group" : Groups.Add(Args(i + 1))
                 Case "--gazetteer" : Geocoder.GazetteerFile = Args(i + 1)
+                Case "--sms-port" : SmsGateway.Start(CInt(Args(i + 1)))
+                Case "--sms-file" : SmsGateway.SmsFile = Args(i + 1)
             End Select
         Next
         Directory.CreateDirectory(Workgroups.DataPath)
