@@ -16,6 +16,11 @@ Public Class DialogSettings
         My.Settings.UserName = TxtUserName.Text
         My.Settings.Password = TxtPassword.Text
         My.Settings.ReportsPath = TxtReportsPath.Text
+        ' Mono saves a user setting that was not assigned in this run as empty, so the others are
+        ' assigned their own values before the save.
+        For Each Setting As System.Configuration.SettingsProperty In My.Settings.Properties
+            If Setting.Attributes.Contains(GetType(System.Configuration.UserScopedSettingAttribute)) Then My.Settings(Setting.Name) = My.Settings(Setting.Name)
+        Next
         My.Settings.Save()
         Me.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.Close()

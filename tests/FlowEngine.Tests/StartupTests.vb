@@ -41,5 +41,6 @@ Module StartupTests
         CheckEqual("tester", My.Settings.UserName, "saved user name")
         CheckEqual("secret", My.Settings.Password, "saved password")
         CheckEqual(ReportsPath, My.Settings.ReportsPath, "saved reports path")
+        CheckEqual("South Africa", My.Settings.CountryRef, "a setting the dialog does not show")
     End Sub
 End Module
