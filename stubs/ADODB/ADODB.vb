@@ -145,9 +145,7 @@ Namespace ADODB
 
         Public Sub Open(ByVal Source As String, ByVal ActiveConnection As Connection)
             If ActiveConnection.State <> ObjectStateEnum.adStateOpen Then Throw New InvalidOperationException("The connection is not open.")
-            Using Cmd As New OdbcCommand(Source, ActiveConnection.Odbc)
-                Reader = Cmd.ExecuteReader()
-            End Using
+            Reader = New OdbcCommand(Source, ActiveConnection.Odbc).ExecuteReader()
             HasRows = Reader.Read()
             AtEnd = Not HasRows
         End Sub

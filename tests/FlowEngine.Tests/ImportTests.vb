@@ -47,10 +47,7 @@ Module ImportTests
         CheckEqual(0, Jobs.Rows(3)("NextJobNo"), "the cancelled job's exports done")
         Check(File.Exists(Path.Combine(DataPath, "saved", Group & "_Meters.xml")), "the snapshot saved")
         Check(CDate(Form.GridDefs.Rows(0).Cells(2).Value) > Today, "LastDate moved to now")
-        Dim Cancelled As New DataTable
-        Using Con As New Odbc.OdbcConnection("DRIVER={MySQL ODBC 3.51 Driver};SERVER=localhost;DATABASE=flowtest;UID=flow;PWD=flow")
-            Call New Odbc.OdbcDataAdapter("SELECT premise FROM cancelled", Con).Fill(Cancelled)
-        End Using
+        Dim Cancelled As DataTable = CustomerRows("SELECT premise FROM cancelled")
         CheckEqual("P9", Cancelled.Rows(0)(0), "the cancel export run on the destination")
     End Sub
 

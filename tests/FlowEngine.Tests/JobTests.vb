@@ -2,15 +2,6 @@ Imports System.IO
 
 ''' <summary>Completed jobs (job 7), auto-complete (job 8), allocation (job 9) and the SMS (job 10).</summary>
 Module JobTests
-    Private ReadOnly TodayNumber As Integer = CInt(Today.ToOADate())
-
-    Private Function CustomerRows(ByVal Statement As String) As DataTable
-        Dim Rows As New DataTable
-        Using Con As New Odbc.OdbcConnection("DRIVER={MySQL ODBC 3.51 Driver};SERVER=localhost;DATABASE=flowtest;UID=flow;PWD=flow")
-            Call New Odbc.OdbcDataAdapter(Statement, Con).Fill(Rows)
-        End Using
-        Return Rows
-    End Function
 
     <Test()>
     Public Sub CompletedJobsGetTheirFollowUpAndExports()

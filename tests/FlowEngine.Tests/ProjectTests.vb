@@ -1,6 +1,5 @@
 ''' <summary>Projects (job 6) and the monthly archive (job 11).</summary>
 Module ProjectTests
-    Private ReadOnly TodayNumber As Integer = CInt(Today.ToOADate())
     Private ReadOnly MonthNumber As Integer = CInt(DateSerial(Today.Year, Today.Month, 1).ToOADate())
 
     <Test()>

@@ -10,6 +10,7 @@ Module TestSupport
     Public ReadOnly DataPath As String = Environment.GetEnvironmentVariable("FLOWENGINE_TEST_DATA")
     Public ReadOnly ReportsPath As String = Path.Combine(DataPath, "reports")
     Public ReadOnly LogFile As String = Path.Combine(ReportsPath, "Log" & Format(Today, "yyyyMM") & ".xml")
+    Public ReadOnly TodayNumber As Integer = CInt(Today.ToOADate())
     Private Service As dbWewService.Service1
     Private ReadOnly Tables() As String = {"Jobs", "JobTypes", "JobTemplates", "Persons", "PersonJobTypes", "PersonHolidays", "ZonePoints", _
         "DataDestinations", "ImportDefs", "ImportDefFields", "FunctionNames", "ExportRules", "Brules", "Projects", "ProjectActivities", _
@@ -20,15 +21,25 @@ Module TestSupport
         Return Service.ExecuteQuery(Group, "", "", Statement)
     End Function
 
+    Private Const CustomerDb As String = "DRIVER={MySQL ODBC 3.51 Driver};SERVER=localhost;DATABASE=flowtest;UID=flow;PWD=flow"
+
     ''' <summary>Runs statements on the customer's database (MariaDB, database flowtest).</summary>
     Public Sub Customer(ByVal ParamArray Statements() As String)
-        Using Con As New Odbc.OdbcConnection("DRIVER={MySQL ODBC 3.51 Driver};SERVER=localhost;DATABASE=flowtest;UID=flow;PWD=flow")
+        Using Con As New Odbc.OdbcConnection(CustomerDb)
             Con.Open()
             For Each Statement As String In Statements
                 Call New Odbc.OdbcCommand(Statement, Con).ExecuteNonQuery()
             Next
         End Using
     End Sub
+
+    Public Function CustomerRows(ByVal Statement As String) As DataTable
+        Dim Rows As New DataTable
+        Using Con As New Odbc.OdbcConnection(CustomerDb)
+            Call New Odbc.OdbcDataAdapter(Statement, Con).Fill(Rows)
+        End Using
+        Return Rows
+    End Function
 
     Public Function Query(ByVal Statement As String) As DataTable
         If Service Is Nothing Then Service = New dbWewService.Service1
