@@ -802,8 +802,9 @@ Public Class frmMain
 
         'normally there will be one projectno and one activity code
         'READ ALL ACTIVITIES WITH PROJECT STATUS = 1 (running). IF ALL JOBS WITH THIS ACTIVITY COMPLETED, SET STATUS TO '2'
+        ' A changed Status takes the row out of the filtered view, so these loops go from the last row.
         DVnewProjectActs.RowFilter = "Status = 1"
-        For i = 0 To DVnewProjectActs.Count - 1
+        For i = DVnewProjectActs.Count - 1 To 0 Step -1
             ProjectNumber = DVnewProjectActs(i)("ProjectNumber")
             ActivityCode = DVnewProjectActs(i)("ActivityCode")
             ' If Not activity completed, see if any dependent (prerequisite)activities are complete
@@ -829,7 +830,7 @@ Public Class frmMain
         Next
         'check new activities and see if prerequisites are complete
         DVnewProjectActs.RowFilter = "Status = 0"
-        For i = 0 To DVnewProjectActs.Count - 1
+        For i = DVnewProjectActs.Count - 1 To 0 Step -1
             ProjectNumber = DVnewProjectActs(i)("ProjectNumber")
             ActivityCode = DVnewProjectActs(i)("ActivityCode")
             'see if there are any prerequisites complete
