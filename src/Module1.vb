@@ -113,9 +113,9 @@ Module Module1
                 LastpolyID = DV(i)("ZoneID")
                 j = j + 1
             Next
+            PolyLines(iLastStartIdx).X1 = X1
+            PolyLines(iLastStartIdx).Y1 = Y1
         End If
-        PolyLines(iLastStartIdx).X1 = X1
-        PolyLines(iLastStartIdx).Y1 = Y1
         For j = 0 To UBound(PolyLines) - 1
             If PolyLines(j).X1 = PolyLines(j).X2 Then
                 PolyLines(j).m = 0

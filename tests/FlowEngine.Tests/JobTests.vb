@@ -86,6 +86,17 @@ Module JobTests
     End Sub
 
     <Test()>
+    Public Sub WithoutZonesAJobWithCoordinatesGoesToZoneNought()
+        NewWorkgroup()
+        Sql("INSERT INTO PersonJobTypes VALUES ('dan', 7, 0, 1);")
+        Sql("INSERT INTO Jobs (JobNo, JobTypeID, ReqDate, latitude, longitude) VALUES (1, 7, " & TodayNumber & ", -33.93, 18.415);")
+        StartForm()
+        gLastAllocate = Now.AddMinutes(-3)
+        Tick()
+        CheckEqual("dan", Query("SELECT AssignedTo FROM Jobs;").Rows(0)(0), "the job's assignee")
+    End Sub
+
+    <Test()>
     Public Sub BusinessRuleMethodsInfoValuesAndTransferFields()
         Check(RuleMatch("x", "", "Always") And RuleMatch("AB", "AB", "Equals") And Not RuleMatch("AB", "A", "Equals"), "Always, Equals")
         Check(RuleMatch("XABX", "AB", "Contains") And RuleMatch("ABX", "AB", "StartsWith") And RuleMatch("XAB", "AB", "EndsWith"), "Contains, StartsWith, EndsWith")
