@@ -5,13 +5,17 @@
 ' coordinates; an address it does not know gets a result without coordinates.
 Module Geocoder
     Public GazetteerFile As String = "Gazetteer.txt"
+    Private Places As Dictionary(Of String, String())
 
     Public Function Answer(ByVal Address As String) As String
-        Dim Places As New Dictionary(Of String, String())(StringComparer.OrdinalIgnoreCase)
-        For Each Line As String In File.ReadAllLines(GazetteerFile)
-            Dim Parts() As String = Line.Split(";"c)
-            If Parts.Length = 3 Then Places(Parts(0).Trim) = Parts
-        Next
+        ' The gazetteer is read on the first request.
+        If Places Is Nothing Then
+            Places = New Dictionary(Of String, String())(StringComparer.OrdinalIgnoreCase)
+            For Each Line As String In File.ReadAllLines(GazetteerFile)
+                Dim Parts() As String = Line.Split(";"c)
+                If Parts.Length = 3 Then Places(Parts(0).Trim) = Parts
+            Next
+        End If
         For Each Part As String In Address.Split(","c)
             ' A leading house number is not part of the street's name.
             Dim Name As String = Text.RegularExpressions.Regex.Replace(Part.Trim, "^\d+\w?\s+", "")
