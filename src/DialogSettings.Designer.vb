@@ -33,6 +33,7 @@ Partial Class DialogSettings
         '
         'LblWorkGroup
         '
+        Me.LblWorkGroup.AutoSize = True
         Me.LblWorkGroup.Location = New System.Drawing.Point(12, 15)
         Me.LblWorkGroup.Size = New System.Drawing.Size(90, 13)
         Me.LblWorkGroup.Text = "Workgroup"
@@ -45,6 +46,7 @@ Partial Class DialogSettings
         '
         'LblUserName
         '
+        Me.LblUserName.AutoSize = True
         Me.LblUserName.Location = New System.Drawing.Point(12, 41)
         Me.LblUserName.Size = New System.Drawing.Size(90, 13)
         Me.LblUserName.Text = "User name"
@@ -57,6 +59,7 @@ Partial Class DialogSettings
         '
         'LblPassword
         '
+        Me.LblPassword.AutoSize = True
         Me.LblPassword.Location = New System.Drawing.Point(12, 67)
         Me.LblPassword.Size = New System.Drawing.Size(90, 13)
         Me.LblPassword.Text = "Password"
@@ -70,6 +73,7 @@ Partial Class DialogSettings
         '
         'LblReportsPath
         '
+        Me.LblReportsPath.AutoSize = True
         Me.LblReportsPath.Location = New System.Drawing.Point(12, 93)
         Me.LblReportsPath.Size = New System.Drawing.Size(90, 13)
         Me.LblReportsPath.Text = "Reports path"

@@ -1304,6 +1304,8 @@ Public Class frmMain
             WebTestedOK = False
         End If
         MustRun = True
+        CmdStartStop.Text = "Stop Engine"
+        MainLoop.Enabled = True
 
     End Sub
 End Class
