@@ -644,6 +644,9 @@ NextPoly:
                     End If
                 End If
 
+                ' A job with no address is left without coordinates: an empty filter would match
+                ' every cached address.
+                If Filt = "" Then Continue For
                 gDVgeoCodes.RowFilter = Filt
                 If gDVgeoCodes.Count > 0 Then
                     DV(j)("latitude") = gDVgeoCodes(0)("latitude")
@@ -736,7 +739,7 @@ NextPoly:
                 Return System.Type.GetType("System.Int32")
 
             Case ADODB.DataTypeEnum.adBinary
-                Return System.Type.GetType("System.Boolean")
+                Return System.Type.GetType("System.Byte[]")
 
             Case ADODB.DataTypeEnum.adBoolean
                 Return System.Type.GetType("System.Boolean")
@@ -745,7 +748,7 @@ NextPoly:
                 Return System.Type.GetType("System.Double")
 
             Case ADODB.DataTypeEnum.adNumeric
-                Return System.Type.GetType("System.Int32")
+                Return System.Type.GetType("System.Decimal")
 
             Case ADODB.DataTypeEnum.adSingle
                 Return System.Type.GetType("System.Single")
@@ -795,7 +798,9 @@ NextPoly:
                     If UCase(DV.Table.Columns.Item(idx).ColumnName) = HeaderUpper Then Exit For
                 Next
                 Dim sType As String = DV.Table.Columns(idx).DataType.ToString
-                If sType.Contains("Date") Then
+                If IsDBNull(DV(0)(FieldName)) Then
+                    GetFieldValue = ""
+                ElseIf sType.Contains("Date") Then
                     Dim d1 As Date = DV(0)(FieldName)
                     Dim d2 As Integer = Fix(d1.ToOADate)
                     GetFieldValue = d2.ToString
@@ -809,7 +814,7 @@ NextPoly:
             If Not NotJobInfo Then
                 Dim DVja As New DataView
                 Dim Typ As Integer = DV(0)("JobTypeID")
-                Dim JobInfo As String = DV(0)("JobInfo")
+                Dim JobInfo As String = DV(0)("JobInfo").ToString
                 Dim DSja As DataSet
                 Dim ans As Integer
                 SQL = "SELECT HeaderID FROM JobTemplates"
@@ -929,7 +934,7 @@ NextPoly:
         Dim SQL As String, DS As DataSet, DV As New DataView
         Dim DestNo As Integer
         Dim RS As New ADODB.Recordset
-        Dim funCom As String, parr() As String, i As Integer, ParameterName As String = ""
+        Dim funCom As String, i As Integer
         funCom = ""
         Try
             SQL = "Select SQLstring, DataDestNo From FunctionNames Where (FunctionName = '" & Replace(FunctionName, "'", "''") & "');"
@@ -944,24 +949,15 @@ NextPoly:
 
             SQL = funCom
 
-            If Trim(ParameterList) <> "" Then
-                parr = Split(ParameterList, ",")
-                'this handles the case of only one parameter
-                If UBound(parr) = 0 Then
-                    SQL = SQL.Replace("@Parameter1", parr(0))
-                    SQL = SQL.Replace("@Parameter", parr(0))
-                Else
-                    For i = 0 To UBound(parr)
-                        ParameterName = "@Parameter" & (i + 1).ToString
-                        SQL = SQL.Replace(ParameterName, parr(i))
-                    Next
-                End If
-            End If
+            Dim Cmd As New ADODB.Command
+            If Trim(ParameterList) <> "" Then SQL = SetParameters(SQL, ParameterList, Cmd)
+            Cmd.ActiveConnection = ConRemote
+            Cmd.CommandText = SQL
 
             With RS
                 .CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
                 .LockType = ADODB.LockTypeEnum.adLockReadOnly
-                .Open(SQL, ConRemote)
+                .Open(Cmd)
                 If Not .BOF Then
                     If .Fields.Count < 2 Then
                         GetExternalFunction = Format(.Fields.Item(0).Value, FormatHow)
@@ -982,7 +978,7 @@ NextPoly:
         Dim SQL As String, DS As DataSet, DV As New DataView
         Dim DestNo As Integer
         Dim RS As New ADODB.Recordset
-        Dim funCom As String, parr() As String, i As Integer, ParameterName As String = ""
+        Dim funCom As String
         funCom = ""
         Try
             SQL = "Select SQLstring, DataDestNo From FunctionNames Where (FunctionName = '" & Replace(FunctionName, "'", "''") & "');"
@@ -998,25 +994,29 @@ NextPoly:
             SQL = funCom
             If UCase(SQL).StartsWith("SELECT") Then
             Else
-                If Trim(ParameterList) <> "" Then
-                    parr = Split(ParameterList, ",")
-                    'this handles the case of only one parameter
-                    If UBound(parr) = 0 Then
-                        SQL = SQL.Replace("@Parameter1", parr(0))
-                        SQL = SQL.Replace("@Parameter", parr(0))
-                    Else
-                        For i = 0 To UBound(parr)
-                            ParameterName = "@Parameter" & (i + 1).ToString
-                            SQL = SQL.Replace(ParameterName, parr(i))
-                        Next
-                    End If
-                End If
-                ConRemote.Execute(SQL)
+                Dim Cmd As New ADODB.Command
+                If Trim(ParameterList) <> "" Then SQL = SetParameters(SQL, ParameterList, Cmd)
+                Cmd.ActiveConnection = ConRemote
+                Cmd.CommandText = SQL
+                Cmd.Execute()
             End If
         Catch ex As Exception
             AddToLog(ex.Message)
         End Try
     End Sub
+    ' Each @ParameterN of a function's SQL, with the quotes around it, becomes an ODBC marker (?), and
+    ' the Nth value of ParameterList is added to Cmd for it, in the order the markers stand. A bare
+    ' @Parameter takes the first value; a marker with no value stays as it is.
+    Function SetParameters(ByVal SQL As String, ByVal ParameterList As String, ByVal Cmd As ADODB.Command) As String
+        Dim parr() As String = Split(ParameterList, ",")
+        Return System.Text.RegularExpressions.Regex.Replace(SQL, "'@Parameter(\d*)'|@Parameter(\d*)", _
+            Function(Found As System.Text.RegularExpressions.Match)
+                Dim n As Integer = Math.Max(Val(Found.Groups(1).Value & Found.Groups(2).Value), 1)
+                If n > parr.Length Then Return Found.Value
+                Cmd.Parameters.Append(Cmd.CreateParameter("", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, Len(parr(n - 1)) + 1, parr(n - 1)))
+                Return "?"
+            End Function)
+    End Function
     Function RuleMatch(ByVal InfoValue As String, ByVal RuleInfoValue As String, ByVal Method As String) As Boolean
         RuleMatch = False
         Select Case Method

@@ -648,7 +648,7 @@ Public Class frmMain
                                 NewDate = DateAdd(DateInterval.Day, ExDays, Today)
                                 drSource("ReqDate") = NewDate
                                 drSource("PrevJobNo") = ExistingJobNo
-                                drSource("JobInfo") = TransferLabels(CurrentJobTypeID, NewJobTypeID, CStr(DSjob.Tables(0).Rows(0)("JobInfo")))
+                                drSource("JobInfo") = TransferLabels(CurrentJobTypeID, NewJobTypeID, DSjob.Tables(0).Rows(0)("JobInfo").ToString)
                                 DSjobExport.Tables(0).Rows.Add(drSource)
                                 JobsCreated = JobsCreated + 1
                                 AddToLog("Creating follow-Up Job " & JobsCreated.ToString)
@@ -858,7 +858,9 @@ Public Class frmMain
             DSimportDef = New DataSet
             DSimportDef = gXMLdbservice.SelectQuery(gGroupname, gUserName, gPassword, strSQLquery)
             DVprojectActs = New DataView(DSimportDef.Tables(0), "", "", DataViewRowState.CurrentRows)
-            ' Only the first import definition linked to the activity code is used.
+            ' Only the first import definition linked to the activity code is used. An activity with
+            ' none imports nothing.
+            If DVprojectActs.Count = 0 Then Continue For
             strSQLquery = DVprojectActs(0)("Query")
             ' Single quotes in the link values are doubled, so placeholders belong inside quoted
             ' SQL literals. For example, '{1}' with AB'C becomes 'AB''C'.
@@ -1218,6 +1220,7 @@ Public Class frmMain
             End If
         Catch ex As Exception
             AddToLog(ex.Message)
+            If RSremote.State = ADODB.ObjectStateEnum.adStateOpen Then RSremote.Close()
         End Try
 
 

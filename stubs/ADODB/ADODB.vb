@@ -16,6 +16,10 @@ Namespace ADODB
         adLockReadOnly = 1
     End Enum
 
+    Public Enum ParameterDirectionEnum
+        adParamInput = 1
+    End Enum
+
     Public Enum DataTypeEnum
         adSmallInt = 2
         adInteger = 3
@@ -108,7 +112,8 @@ Namespace ADODB
                     Case TypeCode.Int64 : Return DataTypeEnum.adBigInt
                     Case TypeCode.Single : Return DataTypeEnum.adSingle
                     Case TypeCode.Double : Return DataTypeEnum.adDouble
-                    Case TypeCode.Decimal : Return DataTypeEnum.adDecimal
+                    ' ADO reports an ODBC decimal column as adNumeric.
+                    Case TypeCode.Decimal : Return DataTypeEnum.adNumeric
                     Case TypeCode.DateTime : Return DataTypeEnum.adDBTimeStamp
                     Case Else : Return DataTypeEnum.adVarWChar
                 End Select
@@ -136,6 +141,49 @@ Namespace ADODB
         End Property
     End Class
 
+    Public Class Parameter
+        Friend ReadOnly Value As Object
+
+        Friend Sub New(ByVal Value As Object)
+            Me.Value = Value
+        End Sub
+    End Class
+
+    Public Class Parameters
+        Friend ReadOnly Items As New List(Of Parameter)
+
+        Public Sub Append(ByVal Item As Parameter)
+            Items.Add(Item)
+        End Sub
+    End Class
+
+    ' A command whose parameters are bound, in order, to the ODBC markers (?) in its text.
+    Public Class Command
+        Public ActiveConnection As Connection
+        Public CommandText As String = ""
+        Public ReadOnly Parameters As New Parameters
+
+        Public Function CreateParameter(ByVal Name As String, ByVal Type As DataTypeEnum, ByVal Direction As ParameterDirectionEnum, _
+                                        ByVal Size As Integer, ByVal Value As Object) As Parameter
+            Return New Parameter(Value)
+        End Function
+
+        Friend Function ToOdbc() As OdbcCommand
+            If ActiveConnection.State <> ObjectStateEnum.adStateOpen Then Throw New InvalidOperationException("The connection is not open.")
+            Dim Cmd As New OdbcCommand(CommandText, ActiveConnection.Odbc)
+            For Each Item As Parameter In Parameters.Items
+                Cmd.Parameters.AddWithValue("?", Item.Value)
+            Next
+            Return Cmd
+        End Function
+
+        Public Sub Execute()
+            Using Cmd As OdbcCommand = ToOdbc()
+                Cmd.ExecuteNonQuery()
+            End Using
+        End Sub
+    End Class
+
     Public Class Recordset
         Public CursorType As CursorTypeEnum
         Public LockType As LockTypeEnum
@@ -143,12 +191,24 @@ Namespace ADODB
         Private AtEnd As Boolean
         Private HasRows As Boolean
 
-        Public Sub Open(ByVal Source As String, ByVal ActiveConnection As Connection)
-            If ActiveConnection.State <> ObjectStateEnum.adStateOpen Then Throw New InvalidOperationException("The connection is not open.")
-            Reader = New OdbcCommand(Source, ActiveConnection.Odbc).ExecuteReader()
+        ' Source is the SQL text run on ActiveConnection, or a Command that holds its own.
+        Public Sub Open(ByVal Source As Object, Optional ByVal ActiveConnection As Connection = Nothing)
+            If TypeOf Source Is Command Then
+                Reader = DirectCast(Source, Command).ToOdbc().ExecuteReader()
+            Else
+                If ActiveConnection.State <> ObjectStateEnum.adStateOpen Then Throw New InvalidOperationException("The connection is not open.")
+                Reader = New OdbcCommand(Source, ActiveConnection.Odbc).ExecuteReader()
+            End If
             HasRows = Reader.Read()
             AtEnd = Not HasRows
         End Sub
+
+        Public ReadOnly Property State() As ObjectStateEnum
+            Get
+                If Reader IsNot Nothing AndAlso Not Reader.IsClosed Then Return ObjectStateEnum.adStateOpen
+                Return ObjectStateEnum.adStateClosed
+            End Get
+        End Property
 
         ' As in ADO, BOF is True after Open only when there is no row.
         Public ReadOnly Property BOF() As Boolean

@@ -9,17 +9,19 @@ Module JobTests
         Customer("DROP TABLE IF EXISTS exported", "CREATE TABLE exported (street VARCHAR(40), note VARCHAR(10))")
         Sql("INSERT INTO DataDestinations VALUES (1, 'Customer', 3, '', 'localhost', 'flowtest', 'flow', 'flow');")
         Sql("INSERT INTO JobTemplates VALUES (7, 1, 'Reading', 1, 1, 'T'), (7, 2, 'Account', 1, 2, 'L'), (8, 1, 'Notes', 1, 1, 'T');")
-        Sql("INSERT INTO Brules VALUES (1, 7, 8, 1, '100', 'MoreThan', 3);")
+        Sql("INSERT INTO Brules VALUES (1, 7, 8, 1, '100', 'MoreThan', 3), (2, 9, 8, 1, '', 'Always', 0);")
         Sql("INSERT INTO FunctionNames VALUES ('Exported', 'INSERT INTO exported VALUES (''@Parameter1'', ''@Parameter2'')', 1);")
-        Sql("INSERT INTO ExportRules VALUES (0, 7, 'Exported', 'Street, (done)', NULL, NULL, NULL), (1, 7, 'Exported', 'NoSuchField, (x)', 1, '100', 'MoreThan');")
+        Sql("INSERT INTO ExportRules VALUES (0, 7, 'Exported', 'Street, (done)', NULL, NULL, NULL), (1, 7, 'Exported', 'NoSuchField, (x)', 1, '100', 'MoreThan'), " & _
+            "(2, 9, 'Exported', 'NoSuchField, Suburb', NULL, NULL, NULL);")
         Sql("INSERT INTO Jobs (JobNo, JobTypeID, PremiseID, Street, JobInfo, JobStatus, CompleteDate) VALUES " & _
-            "(1, 7, 'P1', 'Main Street', '1=120|2=ACC-1|', 'Done', " & TodayNumber & "), (2, 7, 'P2', 'Long Street', '1=50|2=ACC-2|', 'Done', " & TodayNumber & ");")
+            "(1, 7, 'P1', 'Main Street', '1=120|2=ACC-1|', 'Done', " & TodayNumber & "), (2, 7, 'P2', 'D''Urban Road', '1=50|2=ACC-2|', 'Done', " & TodayNumber & "), " & _
+            "(3, 9, 'P3', 'Short Street', NULL, 'Done', " & TodayNumber & ");")
         StartForm()
         gLastWebCheck = Now.AddMinutes(-2)
         Tick()
         Dim Jobs As DataTable = Query("SELECT * FROM Jobs ORDER BY JobNo;")
-        CheckEqual(3, Jobs.Rows.Count, "jobs")
-        Dim FollowUp As DataRow = Jobs.Rows(2)
+        CheckEqual(5, Jobs.Rows.Count, "jobs")
+        Dim FollowUp As DataRow = Jobs.Rows(3)
         CheckEqual(8, FollowUp("JobTypeID"), "the follow-up's type")
         CheckEqual("NEW", FollowUp("JobStatus"), "the follow-up's status")
         CheckEqual(1, FollowUp("PrevJobNo"), "the follow-up's parent")
@@ -28,14 +30,16 @@ Module JobTests
         CheckEqual("2=ACC-1|", FollowUp("JobInfo"), "the label carried over")
         CheckEqual(FollowUp("JobNo"), Jobs.Rows(0)("NextJobNo"), "the parent linked")
         CheckEqual(0, Jobs.Rows(1)("NextJobNo"), "a job that no rule matches")
+        CheckEqual(3, Jobs.Rows(4)("PrevJobNo"), "the follow-up of a job with no JobInfo")
         CheckEqual("Account", Query("SELECT InfoHeader FROM JobTemplates WHERE (JobTypeID = 8) AND (HeaderID = 2) AND (InputboxType = 'L');").Rows(0)(0), "the label added to the new type's templates")
         Dim Exported As DataTable = CustomerRows("SELECT street, note FROM exported ORDER BY street")
-        CheckEqual(3, Exported.Rows.Count, "exports run on the destination")
+        CheckEqual(4, Exported.Rows.Count, "exports run on the destination")
         Dim Done() As DataRow = Exported.Select("note = 'done'", "street")
         CheckEqual(2, Done.Length, "the unconditional export of both jobs, with a literal parameter")
-        CheckEqual("Long Street", Done(0)("street"), "job 2's field parameter")
+        CheckEqual("D'Urban Road", Done(0)("street"), "job 2's field parameter, with a quote")
         Check(LogText.Contains("Cannot find a value for field 'NoSuchField' In job 1"), "a parameter that names no field logged")
         CheckEqual("ERR_NOT FOUND", Exported.Select("note = 'x'")(0)("street"), "its value passed on")
+        CheckEqual("ERR_NOT FOUND", Exported.Select("note = ''")(0)("street"), "job 3's field with no JobInfo, and its empty Suburb")
     End Sub
 
     <Test()>

@@ -10,6 +10,7 @@ Module ProjectTests
         Sql("INSERT INTO ProjectActivities VALUES (1, 'A1', 1), (1, 'B0', 0), (1, 'C1', 0), (1, 'D1', 0);")
         Sql("INSERT INTO ActivityPrerequisites VALUES ('B0', 'C1'), ('C1', 'A1'), ('D1', 'A1');")
         Sql("INSERT INTO ActivityNames VALUES ('C1', 1);")
+        Sql("INSERT INTO PersonJobTypes VALUES ('dan', 7, 0, 1);")
         Sql("INSERT INTO Jobs (JobTypeID, ProjectNumber, ActivityCode, CompleteDate, NextJobNo) VALUES (7, 1, 'A1', " & TodayNumber & ", 0), (7, 1, 'A1', " & TodayNumber & ", 0);")
         StartForm()
         Tick()
@@ -18,9 +19,10 @@ Module ProjectTests
         CheckEqual(0, Status.Rows(1)("Status"), "B0, whose prerequisite runs")
         CheckEqual(1, Status.Rows(2)("Status"), "C1, whose prerequisite finished")
         CheckEqual(1, Status.Rows(3)("Status"), "D1, which starts in the same pass")
-        Dim Jobs As DataTable = Query("SELECT PremiseID FROM Jobs WHERE (ProjectNumber = 1) AND (ActivityCode = 'C1') ORDER BY PremiseID;")
+        Dim Jobs As DataTable = Query("SELECT PremiseID, AssignedTo FROM Jobs WHERE (ProjectNumber = 1) AND (ActivityCode = 'C1') ORDER BY PremiseID;")
         CheckEqual(2, Jobs.Rows.Count, "C1's measurement imported for its project's suburb")
         CheckEqual("P2", Jobs.Rows(1)("PremiseID"), "C1's second job")
+        CheckEqual("dan", Jobs.Rows(0)("AssignedTo"), "allocated in the same tick, with D1 running and no import definition for it")
     End Sub
 
     <Test()>
