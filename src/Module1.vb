@@ -949,15 +949,10 @@ NextPoly:
 
             SQL = funCom
 
-            Dim Cmd As New ADODB.Command
-            If Trim(ParameterList) <> "" Then SQL = SetParameters(SQL, ParameterList, Cmd)
-            Cmd.ActiveConnection = ConRemote
-            Cmd.CommandText = SQL
-
             With RS
                 .CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
                 .LockType = ADODB.LockTypeEnum.adLockReadOnly
-                .Open(Cmd)
+                .Open(RemoteCommand(SQL, ParameterList))
                 If Not .BOF Then
                     If .Fields.Count < 2 Then
                         GetExternalFunction = Format(.Fields.Item(0).Value, FormatHow)
@@ -994,28 +989,31 @@ NextPoly:
             SQL = funCom
             If UCase(SQL).StartsWith("SELECT") Then
             Else
-                Dim Cmd As New ADODB.Command
-                If Trim(ParameterList) <> "" Then SQL = SetParameters(SQL, ParameterList, Cmd)
-                Cmd.ActiveConnection = ConRemote
-                Cmd.CommandText = SQL
-                Cmd.Execute()
+                RemoteCommand(SQL, ParameterList).Execute()
             End If
         Catch ex As Exception
             AddToLog(ex.Message)
         End Try
     End Sub
-    ' Each @ParameterN of a function's SQL, with the quotes around it, becomes an ODBC marker (?), and
-    ' the Nth value of ParameterList is added to Cmd for it, in the order the markers stand. A bare
-    ' @Parameter takes the first value; a marker with no value stays as it is.
-    Function SetParameters(ByVal SQL As String, ByVal ParameterList As String, ByVal Cmd As ADODB.Command) As String
+    ' A command on ConRemote for a function's SQL. Each @ParameterN, with the quotes around it,
+    ' becomes an ODBC marker (?), and the Nth value of ParameterList is added for it, in the order the
+    ' markers stand. A bare @Parameter takes the first value; a marker with no value, or every marker
+    ' when ParameterList is empty, stays as it is.
+    Function RemoteCommand(ByVal SQL As String, ByVal ParameterList As String) As ADODB.Command
+        Dim Cmd As New ADODB.Command
         Dim parr() As String = Split(ParameterList, ",")
-        Return System.Text.RegularExpressions.Regex.Replace(SQL, "'@Parameter(\d*)'|@Parameter(\d*)", _
-            Function(Found As System.Text.RegularExpressions.Match)
-                Dim n As Integer = Math.Max(Val(Found.Groups(1).Value & Found.Groups(2).Value), 1)
-                If n > parr.Length Then Return Found.Value
-                Cmd.Parameters.Append(Cmd.CreateParameter("", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, Len(parr(n - 1)) + 1, parr(n - 1)))
-                Return "?"
-            End Function)
+        If Trim(ParameterList) <> "" Then
+            SQL = System.Text.RegularExpressions.Regex.Replace(SQL, "'@Parameter(\d*)'|@Parameter(\d*)", _
+                Function(Found As System.Text.RegularExpressions.Match)
+                    Dim n As Integer = Math.Max(Val(Found.Groups(1).Value & Found.Groups(2).Value), 1)
+                    If n > parr.Length Then Return Found.Value
+                    Cmd.Parameters.Append(Cmd.CreateParameter("", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, Len(parr(n - 1)) + 1, parr(n - 1)))
+                    Return "?"
+                End Function)
+        End If
+        Cmd.ActiveConnection = ConRemote
+        Cmd.CommandText = SQL
+        Return Cmd
     End Function
     Function RuleMatch(ByVal InfoValue As String, ByVal RuleInfoValue As String, ByVal Method As String) As Boolean
         RuleMatch = False

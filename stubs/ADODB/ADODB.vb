@@ -193,12 +193,8 @@ Namespace ADODB
 
         ' Source is the SQL text run on ActiveConnection, or a Command that holds its own.
         Public Sub Open(ByVal Source As Object, Optional ByVal ActiveConnection As Connection = Nothing)
-            If TypeOf Source Is Command Then
-                Reader = DirectCast(Source, Command).ToOdbc().ExecuteReader()
-            Else
-                If ActiveConnection.State <> ObjectStateEnum.adStateOpen Then Throw New InvalidOperationException("The connection is not open.")
-                Reader = New OdbcCommand(Source, ActiveConnection.Odbc).ExecuteReader()
-            End If
+            If Not TypeOf Source Is Command Then Source = New Command With {.ActiveConnection = ActiveConnection, .CommandText = Source}
+            Reader = DirectCast(Source, Command).ToOdbc().ExecuteReader()
             HasRows = Reader.Read()
             AtEnd = Not HasRows
         End Sub
