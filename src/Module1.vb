@@ -221,9 +221,6 @@ Module Module1
                 SQL = "SELECT DataDestNo, DataDestName, DataDestTypeID, Filepath, Servername, Databasename, Username, Password FROM DataDestinations;"
                 DS = gXMLdbservice.SelectQuery(gGroupname, gUserName, gPassword, SQL)
 
-                SQL = "SELECT DataDestNo, DataDestName, DataDestTypeID, Filepath, Servername, Databasename, Username, Password FROM DataDestinations;"
-                DS = gXMLdbservice.SelectQuery(gGroupname, gUserName, gPassword, SQL)
-
                 Dim FILTER As String = "DataDestNo = " & DataDestNo.ToString
                 Dim DV As New DataView(DS.Tables(0), FILTER, "", DataViewRowState.CurrentRows)
                 Dim returnValue As String
@@ -908,7 +905,7 @@ NextPoly:
         Dim i As Integer, parts As String, FunctionName As String
         Dim idx As Integer
         Dim ParamList As String = ""
-        Dim Params() As String, FName As String
+        Dim Params() As String
         i = InStr(1, Formula, "(", CompareMethod.Binary)
         If i > 0 Then
             FunctionName = Trim(Mid(Formula, 1, i - 1))
@@ -926,8 +923,7 @@ NextPoly:
         Else
             FunctionName = Trim(Formula)
         End If
-        FName = GetExternalFunction(FunctionName, ParamList, "")
-        GetDerivedFunction = FName
+        GetDerivedFunction = GetExternalFunction(FunctionName, ParamList, "")
     End Function
     Function GetExternalFunction(ByVal FunctionName As String, ByVal ParameterList As String, ByVal FormatHow As String) As String
         GetExternalFunction = ""
@@ -972,7 +968,6 @@ NextPoly:
     Sub ExecuteExternal(ByVal FunctionName As String, ByVal ParameterList As String)
         Dim SQL As String, DS As DataSet, DV As New DataView
         Dim DestNo As Integer
-        Dim RS As New ADODB.Recordset
         Dim funCom As String
         funCom = ""
         Try

@@ -522,7 +522,6 @@ Public Class frmMain
             ReceivedDone = True
             BtnBrules.Checked = True
             Application.DoEvents()
-            Dim DVtemplates, DVExportRules As New DataView
             Dim dvRules As New DataView
 
             ' An exception stops the remaining jobs in this pass. Jobs not reached keep a null
