@@ -269,7 +269,7 @@ Module Module1
                                     .Open()
                                 End With
                         End Select
-                        If ConRemote.State = 1 Then
+                        If ConRemote.State = ObjectStateEnum.adStateOpen Then
                             frmMain.LblMsg.Text = DBname & " opened."
                             AddToLog(frmMain.LblMsg.Text)
                             frmMain.StatusBoxDB.Text = DBname

@@ -17,9 +17,8 @@ Public Class frmMain
     Private Sub frmMain_Disposed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Disposed
         Try
             gXMLdbservice.Dispose()
-            ' A State above 0 means the ADODB connection is not closed. Errors during shutdown are
-            ' ignored.
-            If ConRemote.State > 0 Then ConRemote.Close()
+            ' Errors during shutdown are ignored.
+            If ConRemote.State <> ADODB.ObjectStateEnum.adStateClosed Then ConRemote.Close()
         Catch ex As Exception
 
         End Try
