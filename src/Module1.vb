@@ -223,7 +223,7 @@ Module Module1
 
                 Dim FILTER As String = "DataDestNo = " & DataDestNo.ToString
                 Dim DV As New DataView(DS.Tables(0), FILTER, "", DataViewRowState.CurrentRows)
-                Dim returnValue As String
+                Dim ConStr As String
                 Dim ReturnStr As String
                 Dim ConnType As Integer
                 Dim LogEvent As String, DBname As String, UserName As String, Password As String, ServerName As String
@@ -247,10 +247,10 @@ Module Module1
                         End If
                         Select Case ConnType
                             Case 1
-                                returnValue = "Provider=SQLOLEDB;SERVER=" & ServerName & ";DATABASE=" & DBname & ";UID=" & _
+                                ConStr = "Provider=SQLOLEDB;SERVER=" & ServerName & ";DATABASE=" & DBname & ";UID=" & _
                                     UserName & ";pwd=" & Password & ";"
                                 With ConRemote
-                                    .ConnectionString = returnValue
+                                    .ConnectionString = ConStr
                                     .ConnectionTimeout = 10
                                     .Open()
                                 End With
@@ -260,11 +260,11 @@ Module Module1
                                     .Open(DBname)
                                 End With
                             Case 3
-                                returnValue = "DRIVER={MySQL ODBC 3.51 Driver};SERVER=" & ServerName & ";DATABASE=" & DBname & ";UID=" & _
+                                ConStr = "DRIVER={MySQL ODBC 3.51 Driver};SERVER=" & ServerName & ";DATABASE=" & DBname & ";UID=" & _
                                   UserName & ";PWD=" & Password & "; OPTION=3"
 
                                 With ConRemote
-                                    .ConnectionString = returnValue
+                                    .ConnectionString = ConStr
                                     .ConnectionTimeout = 10
                                     .Open()
                                 End With
@@ -391,8 +391,8 @@ Module Module1
                                     If PolyLines(p).X1 = PolyLines(p).X2 Then
                                         GoTo NextPoly
                                     Else
-                                        Dim IsIt As Double = PolyLines(p).m * Xpos + PolyLines(p).c
-                                        If IsIt < Ypos Then
+                                        Dim Yband As Double = PolyLines(p).m * Xpos + PolyLines(p).c
+                                        If Yband < Ypos Then
                                             pointInn2 += 1
                                         Else
                                             pointsOut2 += 1
@@ -489,7 +489,7 @@ NextPoly:
                 Dim DV2 As New DataView
                 Dim SQL2 As String
                 Dim JobNo As Integer, JobTypeID As Integer, JobInfo As String
-                Dim CMD As String, FunctionList As String = ""
+                Dim FunctionName As String, ParameterList As String = ""
                 Dim o As Integer, m As Integer
                 Dim HeaderID As Integer
                 Dim InfoValue As String, Method As String, InfoVal As String
@@ -510,8 +510,8 @@ NextPoly:
                     If DV2.Count > 0 Then
                         For m = 0 To DV2.Count - 1
                             DoIt = False
-                            CMD = DV2(m)("FunctionName")
-                            FunctionList = DV2(m)("ParameterList")
+                            FunctionName = DV2(m)("FunctionName")
+                            ParameterList = DV2(m)("ParameterList")
                             If IsDBNull(DV2(m)("HeaderID")) Then
                                 HeaderID = 0
                                 DoIt = True
@@ -535,10 +535,10 @@ NextPoly:
                                 DoIt = RuleMatch(InfoVal, InfoValue, Method)
                             End If
                             If DoIt Then
-                                If Trim(FunctionList) = "" Then
+                                If Trim(ParameterList) = "" Then
                                     InfoVal = ""
                                 Else
-                                    Dim Parts() As String = Split(FunctionList, ",")
+                                    Dim Parts() As String = Split(ParameterList, ",")
                                     Dim Values(UBound(Parts)) As String
                                     For o = 0 To UBound(Parts)
                                         Parts(o) = Trim(Parts(o))
@@ -553,7 +553,7 @@ NextPoly:
                                         InfoVal &= "," & Values(o)
                                     Next
                                 End If
-                                ExecuteExternal(CMD, InfoVal)
+                                ExecuteExternal(FunctionName, InfoVal)
                                 c += 1
                             End If
                         Next

@@ -325,10 +325,10 @@ Public Class frmMain
         Dim JobDate As Date
         Dim cn As New SqlConnection
         Dim SMSisON As Boolean = False
-        Dim ErrList As String = ""
+        Dim FromEmail As String = ""
         DoAllocate = False
         ' The SMS connection is opened once for the pass and closed at the end only if it opened.
-        SMSisON = OpenSMScon(cn, ErrList)
+        SMSisON = OpenSMScon(cn, FromEmail)
         gActivity = "Allocate"
         DateNumber = Fix(Today.ToOADate())
 
@@ -422,7 +422,7 @@ Public Class frmMain
                     strError = "TasktypeID  " & DVjobs(i)("JobTypeID").ToString & " allocated to " & strUser & " on " & JobDate.ToShortDateString
                     AddToLog(strError)
                     If SMSisON Then
-                        AddSMS(cn, DVjobs(i), ErrList)
+                        AddSMS(cn, DVjobs(i), FromEmail)
                     End If
 
                 End If
@@ -448,7 +448,7 @@ Public Class frmMain
         Dim qd As String
         Dim DSjobs As DataSet
         Dim i, res, jobno As Integer
-        Dim DSexport As DataSet
+        Dim DSjob As DataSet
 
         Try
             qd = "Select Jobs.JobNo"
@@ -461,11 +461,11 @@ Public Class frmMain
             For i = 0 To DSjobs.Tables(0).Rows.Count - 1
                 jobno = DSjobs.Tables(0).Rows(i)("JobNo")
                 qd = "Select JobNo, JobStatus, CompleteDate From Jobs Where (JobNo = " & jobno.ToString & ");"
-                DSexport = New DataSet
-                DSexport = gXMLdbservice.SelectQuery(gGroupname, gUserName, gPassword, qd)
-                DSexport.Tables(0).Rows(0)("JobStatus") = "Auto Complete"
-                DSexport.Tables(0).Rows(0)("CompleteDate") = Now
-                res = gXMLdbservice.UpdateData(gGroupname, gUserName, gPassword, qd, DSexport)
+                DSjob = New DataSet
+                DSjob = gXMLdbservice.SelectQuery(gGroupname, gUserName, gPassword, qd)
+                DSjob.Tables(0).Rows(0)("JobStatus") = "Auto Complete"
+                DSjob.Tables(0).Rows(0)("CompleteDate") = Now
+                res = gXMLdbservice.UpdateData(gGroupname, gUserName, gPassword, qd, DSjob)
             Next
         Catch ex As Exception
             LblMsg.Text = ex.Message
@@ -481,7 +481,7 @@ Public Class frmMain
         Dim DSRemote, DSjobExport As DataSet
         Dim i, x, z, zz, res, ExistingJobNo, NextJobNo, ExDays, NewJobTypeID As Integer
         Dim dvjob As DataView
-        Dim drSource As DataRow
+        Dim drTarget As DataRow
         Dim JobsCreated, ExportsCreated As Integer
         Dim JobInfo() As String
         Dim JobInfoArray() As JobInfoField
@@ -628,26 +628,26 @@ Public Class frmMain
                             Strg = Strg & " FROM Jobs WHERE (JobNo=" & ExistingJobNo.ToString & ");"
                             DSjob = gXMLdbservice.SelectQuery(gGroupname, gUserName, gPassword, Strg)
                             If DSjob.Tables(0).Rows.Count > 0 Then
-                                drSource = DSjobExport.Tables(0).NewRow
+                                drTarget = DSjobExport.Tables(0).NewRow
                                 ' Copying starts at column 1 because column 0 holds the job number
                                 ' (ExistingJobNo is read from it). Only transfer fields with
                                 ' non-null values are copied.
                                 For i = 1 To DSjob.Tables(0).Columns.Count - 1
                                     If IsTransferField(DSjob.Tables(0).Columns(i).ColumnName) Then
                                         If Not IsDBNull(DSjob.Tables(0).Rows(0)(i)) Then
-                                            drSource(i) = DSjob.Tables(0).Rows(0)(i)
+                                            drTarget(i) = DSjob.Tables(0).Rows(0)(i)
                                         End If
                                     End If
                                 Next
-                                drSource("JobTypeID") = NewJobTypeID
-                                drSource("JobStatus") = "NEW"
+                                drTarget("JobTypeID") = NewJobTypeID
+                                drTarget("JobStatus") = "NEW"
                                 ' The follow-up is due DelayDays after today, not after the
                                 ' parent's dates.
                                 NewDate = DateAdd(DateInterval.Day, ExDays, Today)
-                                drSource("ReqDate") = NewDate
-                                drSource("PrevJobNo") = ExistingJobNo
-                                drSource("JobInfo") = TransferLabels(CurrentJobTypeID, NewJobTypeID, DSjob.Tables(0).Rows(0)("JobInfo").ToString)
-                                DSjobExport.Tables(0).Rows.Add(drSource)
+                                drTarget("ReqDate") = NewDate
+                                drTarget("PrevJobNo") = ExistingJobNo
+                                drTarget("JobInfo") = TransferLabels(CurrentJobTypeID, NewJobTypeID, DSjob.Tables(0).Rows(0)("JobInfo").ToString)
+                                DSjobExport.Tables(0).Rows.Add(drTarget)
                                 JobsCreated = JobsCreated + 1
                                 AddToLog("Creating follow-Up Job " & JobsCreated.ToString)
                                 Application.DoEvents()
@@ -776,7 +776,7 @@ Public Class frmMain
     Private Function DoProjectImport() As Boolean
         Dim qd, strSQLquery, strresults As String
         Dim DSconActs, DSimportDef, dsProjectActs As DataSet
-        Dim DVconActs, DVprojectActs, DVnewProjectActs As DataView
+        Dim DVconActs, DVactImportDef, DVnewProjectActs As DataView
         Dim ProjectNumber, DVcount, i As Integer
         Dim activeExists As Boolean
         Dim ActivityCode As String
@@ -855,11 +855,11 @@ Public Class frmMain
             strSQLquery = strSQLquery & " WHERE (((ActivityNames.ActivityCode)='" & ActivityCode.Replace("'", "''") & "'));"
             DSimportDef = New DataSet
             DSimportDef = gXMLdbservice.SelectQuery(gGroupname, gUserName, gPassword, strSQLquery)
-            DVprojectActs = New DataView(DSimportDef.Tables(0), "", "", DataViewRowState.CurrentRows)
+            DVactImportDef = New DataView(DSimportDef.Tables(0), "", "", DataViewRowState.CurrentRows)
             ' Only the first import definition linked to the activity code is used. An activity with
             ' none imports nothing.
-            If DVprojectActs.Count = 0 Then Continue For
-            strSQLquery = DVprojectActs(0)("Query")
+            If DVactImportDef.Count = 0 Then Continue For
+            strSQLquery = DVactImportDef(0)("Query")
             ' Single quotes in the link values are doubled, so placeholders belong inside quoted
             ' SQL literals. For example, '{1}' with AB'C becomes 'AB''C'.
             If strSQLquery.Contains("{1}") Then strSQLquery = strSQLquery.Replace("{1}", CStr(DVnewProjectActs(i)("LinkField1")).Replace("'", "''"))
@@ -867,9 +867,9 @@ Public Class frmMain
             If strSQLquery.Contains("{3}") Then strSQLquery = strSQLquery.Replace("{3}", CStr(DVnewProjectActs(i)("LinkField3")).Replace("'", "''"))
             ' The filled-in query is written only to this local copy. The stored definition keeps
             ' its placeholders.
-            DVprojectActs(0)("Query") = strSQLquery
+            DVactImportDef(0)("Query") = strSQLquery
 
-            DoImport(DVprojectActs, 0, ProjectNumber, ActivityCode, True, True)
+            DoImport(DVactImportDef, 0, ProjectNumber, ActivityCode, True, True)
             DoProjectImport = True
         Next
         gLastProjectImport = Now
@@ -964,7 +964,7 @@ Public Class frmMain
         Dim SearchField As String = ""
         Dim strQuery As String
         Dim DVmapping As DataView
-        Dim ActiveHeader, HeaderID, RetectRec As Integer
+        Dim ActiveHeader, HeaderID, CancelledJobs As Integer
         Dim lblResult As String
         Dim DataOf As Type
         Dim AssessmentTaskTypeID As Integer
@@ -1066,7 +1066,7 @@ Public Class frmMain
                     zz = zz + 1
                 End If
             End While
-            RetectRec = MapExistingJobs(DSremote, AreaIDField, DVPassed(RowNo)("ImportDefNo"), MustDelete, ProjectNumber, ActivityCode)
+            CancelledJobs = MapExistingJobs(DSremote, AreaIDField, DVPassed(RowNo)("ImportDefNo"), MustDelete, ProjectNumber, ActivityCode)
             If MustDelete Then ExportNumber = ExportCancelled()
 
 
@@ -1092,10 +1092,10 @@ Public Class frmMain
 
             If MustImport Then
                 Dim drTarget As DataRow
-                Dim blExists As Boolean
+                Dim blIsNew As Boolean
 
                 Dim strJobInfo As String
-                Dim JobInfoField, formula As String
+                Dim strFieldName, formula As String
                 'load all templates
                 DSimports = New DataSet
                 strQuery = "Select JobTypeID, HeaderID, InfoHeader FROM JobTemplates;"
@@ -1110,22 +1110,22 @@ Public Class frmMain
                 DSjobs.Tables(0).Rows.Clear()
 
                 For i = 0 To DSremote.Tables(0).Rows.Count - 1
-                    blExists = False
+                    blIsNew = False
                     NewAreaID = DSremote.Tables(0).Rows(i)(AreaIDField).ToString
 
 
                     If IsDBNull(DSremote.Tables(0).Rows(i)("Mapped_JobNo")) Then
-                        blExists = True
+                        blIsNew = True
                     Else
-                        If (DSremote.Tables(0).Rows(i)("Mapped_JobNo") = 0) Then blExists = True
+                        If (DSremote.Tables(0).Rows(i)("Mapped_JobNo") = 0) Then blIsNew = True
                     End If
 
-                    If blExists Then
+                    If blIsNew Then
                         drTarget = DSjobs.Tables(0).NewRow()
                         strJobInfo = ""
 
                         For zz = 0 To DVmapping.Count - 1
-                            JobInfoField = DVmapping(zz)("JobsFieldName")
+                            strFieldName = DVmapping(zz)("JobsFieldName")
                             ActiveHeader = DVmapping(zz)("SetColNo")
 
                             If IsDBNull(DVmapping(zz)("Formula")) Then
@@ -1134,10 +1134,10 @@ Public Class frmMain
                                 formula = DVmapping(zz)("Formula")
                             End If
 
-                            If JobInfoField.StartsWith("ih_id") Then
+                            If strFieldName.StartsWith("ih_id") Then
                                 ' The header name starts at character 8, after "ih_id" and two
                                 ' more characters.
-                                strDMname = Trim(Mid(JobInfoField, 8))
+                                strDMname = Trim(Mid(strFieldName, 8))
                                 If JobTypeIDcol >= 0 Then AssessmentTaskTypeID = DSremote.Tables(0).Rows(i)(JobTypeIDcol)
                                 HeaderID = GetHeaderID(DSimports, AssessmentTaskTypeID, strDMname)
                                 ' Each header is added as "HeaderID=value|". For example, headers
@@ -1166,16 +1166,16 @@ Public Class frmMain
 
                             Else
                                 If ActiveHeader >= 0 Then
-                                    drTarget(JobInfoField) = DSremote.Tables(0).Rows(i)(ActiveHeader)
+                                    drTarget(strFieldName) = DSremote.Tables(0).Rows(i)(ActiveHeader)
                                 Else
                                     If UCase(formula) = "NOW" Then
-                                        drTarget(JobInfoField) = Now
+                                        drTarget(strFieldName) = Now
                                     ElseIf UCase(formula) = "TODAY" Then
-                                        drTarget(JobInfoField) = Today
+                                        drTarget(strFieldName) = Today
                                     ElseIf formula.Contains("(") Then
-                                        drTarget(JobInfoField) = GetDerivedFunction(formula, DSremote.Tables(0).Rows(i))
+                                        drTarget(strFieldName) = GetDerivedFunction(formula, DSremote.Tables(0).Rows(i))
                                     Else
-                                        drTarget(JobInfoField) = formula
+                                        drTarget(strFieldName) = formula
                                     End If
                                 End If
 
@@ -1202,10 +1202,10 @@ Public Class frmMain
                     res = 0
                 End If
                 lblResult = DVPassed(RowNo)("ImportName") & ": "
-                lblResult = lblResult & RetectRec.ToString & " existing jobs cancelled. "
+                lblResult = lblResult & CancelledJobs.ToString & " existing jobs cancelled. "
                 lblResult = lblResult & res.ToString & " new jobs created."
                 LblMsg.Text = lblResult
-                If RetectRec > 0 Or res > 0 Then
+                If CancelledJobs > 0 Or res > 0 Then
                     AddToLog(lblResult)
                 End If
                 ' Project imports pass a one-row view of their own, so RowNo would point at the
